@@ -1,0 +1,5 @@
+Namespace GlobalFunctions
+    ' ReportModule only creates one.
+    Public Class MyDateTime
+    End Class
+End Namespace

@@ -107,4 +107,15 @@ Public Class ReportTests
         Assert.Equal({"7|Tax invoice EN|Receipt EN"}, Cells(Report("20261201", "20261216", 1, LangID:=2), "FReceiptID", "DocTypeHeader", "DocumentTypeHeader"))
         Assert.Equal({"T=1:C=1|Cash|40"}, Cells(PayTypeData, "TransactionKey", "PayTypeName", "TotalPay"))
     End Sub
+
+    <Fact>
+    Public Sub GivesTwoTerminalsRunningAtOnceTheirOwnReports()
+        Receipt(1, 1, "20261201", 1) : Line(1, 1, 1, 0, 1, 10, 10) : Receipt(2, 2, "20261201", 2) : Line(2, 1, 2, 0, 1, 20, 20)
+        Dim objCnns() As OdbcConnection = {New OdbcConnection(objCnn.ConnectionString), New OdbcConnection(objCnn.ConnectionString)}
+        objCnns(0).Open() : objCnns(1).Open()
+        Dim objRuns = {1, 2}.Select(Function(intShop) Task.Run(Function() Enumerable.Range(1, 20).Select(Function(i) String.Join(",", Cells(New ReportModule().SaleReportByGroup2(Nothing, Nothing, Nothing, 1, "", "", intShop, 0, 0, 1, objCnns(intShop - 1)), "TransactionKey", "Price"))).Distinct().ToArray())).ToArray()
+        Assert.Equal({"T=1:C=1|10"}, objRuns(0).Result)
+        Assert.Equal({"T=2:C=1|20"}, objRuns(1).Result)
+        objCnns(0).Close() : objCnns(1).Close()
+    End Sub
 End Class
